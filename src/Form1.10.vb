@@ -44,33 +44,7 @@ Partial Public Class Form1
 
         dalvirix_sTitleMessage = ""
         Text = midaRo & " - Signal processing ..."
-        If dalvirix_Data_Time_Full.Count > 0 Then
-            VPTime.Scale_XMin = dalvirix_Data_Time_Full.Item(0)
-            VPTime.Scale_XMax = dalvirix_Data_Time_Full.Item(dalvirix_Data_Time_Full.Count - 1)
-            VPTime.Minimum_XValue = VPTime.Scale_XMin
-            VPTime.Maximum_XValue = VPTime.Scale_XMax
-
-            dalvirix_SetCrossesBack()
-
-            ' The received timestamps are replaced by an evenly spaced series starting at 0, so
-            ' interpolated and jittered samples end up on a uniform grid.
-            Dim dDeltaT = (dalvirix_Data_Time_Full.Item(dalvirix_Data_Time_Full.Count - 1) - dalvirix_Data_Time_Full.Item(0)) / dalvirix_Data_Time_Full.Count
-            Dim c As Integer
-            For c = 0 To dalvirix_Data_Time_Full.Count - 1
-                dalvirix_Data_Time_Full.Item(c) = c * dDeltaT
-            Next
-
-            ' This stays False while the downsampled data, FFT and buffers are rebuilt, so the
-            ' frequency plot is not drawn from half-built data.
-            dalvirix_bDrawFFT = False
-            dalvirix_DownSample_Time()
-            dalvirix_Do_FFT()
-            dalvirix_CreateVBO_Time()
-            dalvirix_CreateVBO_Freq(False)
-            dalvirix_bDrawFFT = True
-            VPTime.Invalidate()
-            VPFreq.Invalidate()
-        End If
+        dalvirix_ProcessMeasurement(True)
 
         If dalvirix_bAutoSave = True Then
             If Directory.Exists(dalvirix_sAutoSaveDir) Then
@@ -114,6 +88,97 @@ Partial Public Class Form1
             MsgBox(sMsg, vbExclamation, midaRo)
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' After a measurement (bEvenTimes True) or a file read: the X scale to the data, the crosses
+    ''' back, then downsampling, FFT, vertex buffers and a repaint.
+    ''' </summary>
+    Sub dalvirix_ProcessMeasurement(ByVal bEvenTimes As Boolean)
+        If dalvirix_Data_Time_Full.Count > 0 Then
+            VPTime.Scale_XMin = dalvirix_Data_Time_Full.Item(0)
+            VPTime.Scale_XMax = dalvirix_Data_Time_Full.Item(dalvirix_Data_Time_Full.Count - 1)
+            VPTime.Minimum_XValue = VPTime.Scale_XMin
+            VPTime.Maximum_XValue = VPTime.Scale_XMax
+
+            dalvirix_SetCrossesBack()
+
+            If bEvenTimes Then
+                ' The received timestamps are replaced by an evenly spaced series starting at 0, so
+                ' interpolated and jittered samples end up on a uniform grid.
+                Dim dDeltaT = (dalvirix_Data_Time_Full.Item(dalvirix_Data_Time_Full.Count - 1) - dalvirix_Data_Time_Full.Item(0)) / dalvirix_Data_Time_Full.Count
+                Dim c As Integer
+                For c = 0 To dalvirix_Data_Time_Full.Count - 1
+                    dalvirix_Data_Time_Full.Item(c) = c * dDeltaT
+                Next
+            End If
+
+            ' This stays False while the downsampled data, FFT and buffers are rebuilt, so the
+            ' frequency plot is not drawn from half-built data.
+            dalvirix_bDrawFFT = False
+            dalvirix_DownSample_Time()
+            dalvirix_Do_FFT()
+            dalvirix_CreateVBO_Time()
+            dalvirix_CreateVBO_Freq(False)
+            dalvirix_bDrawFFT = True
+            VPTime.Invalidate()
+            VPFreq.Invalidate()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Reads what dalvirix_SaveFile, dalvirix_SaveSection and the temporary file write. The header
+    ''' string is skipped by its length, so its encoding does not matter. A temporary file may end
+    ''' inside a record, so only whole records are read. A file too short for its header changes
+    ''' nothing.
+    ''' </summary>
+    Public Sub dalvirix_OpenFile(ByVal sFilename As String)
+        Dim bX, bY, bZ As Boolean
+        Dim iResolution As Integer
+        Dim dStartTime As DateTime
+
+        Using reader As New BinaryReader(File.OpenRead(sFilename), Encoding.Unicode)
+            Try
+                reader.ReadString()
+                bX = reader.ReadBoolean()
+                bY = reader.ReadBoolean()
+                bZ = reader.ReadBoolean()
+                iResolution = reader.ReadInt32()
+                dStartTime = New DateTime(reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32())
+            Catch ex As EndOfStreamException
+                MsgBox("The file is too short to hold a measurement!", vbExclamation, midaRo)
+                Exit Sub
+            End Try
+
+            Reset_All()
+            dalvirix_bUseChannelX = bX
+            dalvirix_bUseChannelY = bY
+            dalvirix_bUseChannelZ = bZ
+            dalvirix_iResolution = iResolution
+            dalvirix_MeasurementStartTime = dStartTime
+
+            ' A record is the Double time and one Single for each channel present.
+            Dim iRecordLength As Integer = 8 + If(bX, 4, 0) + If(bY, 4, 0) + If(bZ, 4, 0)
+            Do While reader.BaseStream.Position + iRecordLength <= reader.BaseStream.Length
+                dalvirix_Data_Time_Full.Add(reader.ReadDouble())
+                If bX Then dalvirix_Data_AccX_Full.Add(reader.ReadSingle())
+                If bY Then dalvirix_Data_AccY_Full.Add(reader.ReadSingle())
+                If bZ Then dalvirix_Data_AccZ_Full.Add(reader.ReadSingle())
+            Loop
+        End Using
+
+        VPTime.Maximum_YValue = dalvirix_iResolution
+        VPTime.Minimum_YValue = -(VPTime.Maximum_YValue)
+        VPTime.Scale_YMin = VPTime.Minimum_YValue
+        VPTime.Scale_YMax = VPTime.Maximum_YValue
+        vib_SetMenuCheckState()
+
+        dalvirix_ProcessMeasurement(False)
+
+        dalvirix_sFilename = sFilename
+        dalvirix_bFileIsSaved = True
+        dalvirix_sTitleMessage = ""
+        Text = midaRo & " - " & dalvirix_sFilename
     End Sub
 
     Function Get_VibrationData_From_Index(ByVal i As Integer) As eVibrationData

@@ -58,11 +58,6 @@ Partial Public Class Form1
         ''' </summary>
         renlania_PL161000 = 0
     End Enum
-    Enum eGetSensorFinished
-        NoCalibration = 0
-        UseExistingCalibration = 1
-        NewCalibration = 2
-    End Enum
     ''' <summary>
     ''' Unscaled values are the raw integer readings; scaled values are Doubles kept alongside them
     ''' for each axis.
@@ -75,17 +70,6 @@ Partial Public Class Form1
         Dim Scaled_AccelerationX As Double
         Dim Scaled_AccelerationY As Double
         Dim Scaled_AccelerationZ As Double
-    End Structure
-    Structure eFormPositionAndSize
-        Dim Top As Integer
-        Dim Left As Integer
-        Dim Width As Integer
-        Dim Height As Integer
-        ''' <summary>
-        ''' Callers check IsValid before applying the other fields, because a default instance has
-        ''' all zeros.
-        ''' </summary>
-        Dim IsValid As Boolean
     End Structure
     Structure eCalibrationData
         Dim SensorType As eSensor

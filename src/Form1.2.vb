@@ -47,20 +47,20 @@ Partial Public Class Form1
 
 
     Dim dalvirix_bUserVersion As Boolean = True
-    Dim midaRo As String = "renlania/VIBE"
+    Protected Friend midaRo As String = "renlania/VIBE"
 
-    Dim dalvirix_bFullscreen As Boolean = False
+    Protected Friend dalvirix_bFullscreen As Boolean = False
     Dim dalvirix_WindowStateBackup As FormWindowState = FormWindowState.Maximized
 
     Public SplitterWidth As Integer = 6
 
-    Dim dalvirix_iFrequencyRange As Integer = 500
+    Protected Friend dalvirix_iFrequencyRange As Integer = 500
     Dim dalvirix_LastRefreshDate As Date = Date.Now
 
     Dim dalvirix_bUse_Sensor_renlania As Boolean = True
 
     Dim dalvirix_Sensor As eSensor = eSensor.None
-    Dim dalvirix_iRefreshRate As Integer = 10
+    Protected Friend dalvirix_iRefreshRate As Integer = 10
     Dim dalvirix_LastSensor_Type As eSensor = eSensor.None
 
 
@@ -69,7 +69,7 @@ Partial Public Class Form1
     Dim dalvirix_dSampleRate As Double = 1000
 
     'Calibration
-    Dim dalvirix_bDrawFFT As Boolean = True
+    Protected Friend dalvirix_bDrawFFT As Boolean = True
     Dim dalvirix_bCalibrationIsRunning As Boolean = False
 
     Enum eCalibrationPosition
@@ -130,13 +130,13 @@ Partial Public Class Form1
     Dim dalvirix_bMeasurementSuccessful As Boolean = True
 
 
-    Dim dalvirix_sMessage_NoData As String = "No Data"
+    Protected Friend dalvirix_sMessage_NoData As String = "No Data"
 
     Dim dalvirix_bDecimalIsPoint As Boolean = False
 
-    Dim dalvirix_iFFT As eFFT = eFFT.Full
+    Protected Friend dalvirix_iFFT As eFFT = eFFT.Full
 
-    Dim dalvirix_SaveDir As String = ""
+    Protected Friend dalvirix_SaveDir As String = ""
 
     ''' <summary>
     ''' 16384 is 2^14.
@@ -148,45 +148,28 @@ Partial Public Class Form1
 
     Dim dalvirix_bCorrectClosing As Boolean = True
 
-    Enum dalvirix_eMeasurementDuration
-        None = 0
-        t_30s = 1
-        t_1min = 2
-        t_2min = 3
-        t_5min = 4
-        t_10min = 5
-        t_30min = 6
-        t_1h = 7
-    End Enum
-    Dim dalvirix_iLimitMeasurementDuration As dalvirix_eMeasurementDuration = dalvirix_eMeasurementDuration.None
+    Protected Friend dalvirix_iLimitMeasurementDuration As dalvirix_eMeasurementDuration = dalvirix_eMeasurementDuration.None
     ''' <summary>
     ''' Integer.MaxValue stands for no duration limit and matches eMeasurementDuration.None.
     ''' </summary>
-    Dim dalvirix_iMaxTime As Integer = Integer.MaxValue
+    Protected Friend dalvirix_iMaxTime As Integer = Integer.MaxValue
 
-    Dim dalvirix_bAutoSave As Boolean = False
+    Protected Friend dalvirix_bAutoSave As Boolean = False
     Dim dalvirix_sAutoSaveDir As String = ""
 
     Dim dalvirix_dOCFilteringFactor As Double = dalvirix_cLowPass_alpha_10Hz
     Dim dalvirix_dOCFilteringTime As Double = 0.0
     Dim dalvirix_bOCFilteringTimeReached As Boolean = False
     Dim dalvirix_dOCFilteringStartTime As Double = 0.0
-    Dim dalvirix_bOrientationCompensation As Boolean = True
+    Protected Friend dalvirix_bOrientationCompensation As Boolean = True
 
-    Enum dalvirix_eLowPass
-        None = 0
-        f_1Hz = 1
-        f_10Hz = 2
-        f_50Hz = 3
-        f_100Hz = 4
-    End Enum
-    Dim dalvirix_iLowPassFilter As dalvirix_eLowPass = dalvirix_eLowPass.None
-    Dim dalvirix_dLowPass_alpha As Double = 0.01
+    Protected Friend dalvirix_iLowPassFilter As dalvirix_eLowPass = dalvirix_eLowPass.None
+    Protected Friend dalvirix_dLowPass_alpha As Double = 0.01
 
 
-    Dim dalvirix_arrComportsAndIDs As New List(Of String)
+    Protected Friend dalvirix_arrComportsAndIDs As New List(Of String)
 
-    Dim dalvirix_sTitleMessage As String = ""
+    Protected Friend dalvirix_sTitleMessage As String = ""
     Dim dalvirix_sMessageShownEvent As String = "" 'This is shown on startup, useful for messages that are more important
 
     Dim dalvirix_iNumberOfValuesBeforeRefreshGUI As Integer = 10000
@@ -196,14 +179,14 @@ Partial Public Class Form1
 
     Dim dalvirix_iLastSecond As Integer = 0
 
-    Dim dalvirix_bIsLoading As Boolean = True
+    Protected Friend dalvirix_bIsLoading As Boolean = True
     Dim dalvirix_bIsTouchscreen As Boolean = False
 
 
-    Dim dalvirix_bMeasurementIsRunning As Boolean = False
+    Protected Friend dalvirix_bMeasurementIsRunning As Boolean = False
 
 
-    Dim dalvirix_sComPort As String = ""
+    Protected Friend dalvirix_sComPort As String = ""
     Dim dalvirix_sSensorType As String = ""
     Dim dalvirix_sSensorSN As String = ""
 
@@ -233,18 +216,18 @@ Partial Public Class Form1
     Dim dalvirix_SumFFT_AccZ As New List(Of Single)
 
 
-    Dim dalvirix_iPreviewFFT_NumberOfLines As Integer = 0
+    Protected Friend dalvirix_iPreviewFFT_NumberOfLines As Integer = 0
 
 
-    Dim dalvirix_dMinimumTimeDiff As Double = 0.010
-    Dim dalvirix_dMinimumAccDiff As Double = 0.02
+    Protected Friend dalvirix_dMinimumTimeDiff As Double = 0.010
+    Protected Friend dalvirix_dMinimumAccDiff As Double = 0.02
 
-    Dim dalvirix_bUseChannelX As Boolean = True
-    Dim dalvirix_bUseChannelY As Boolean = True
-    Dim dalvirix_bUseChannelZ As Boolean = True
-    Dim dalvirix_sDrawingOrder1 As String = "X"
-    Dim dalvirix_sDrawingOrder2 As String = "Y"
-    Dim dalvirix_sDrawingOrder3 As String = "Z"
+    Protected Friend dalvirix_bUseChannelX As Boolean = True
+    Protected Friend dalvirix_bUseChannelY As Boolean = True
+    Protected Friend dalvirix_bUseChannelZ As Boolean = True
+    Protected Friend dalvirix_sDrawingOrder1 As String = "X"
+    Protected Friend dalvirix_sDrawingOrder2 As String = "Y"
+    Protected Friend dalvirix_sDrawingOrder3 As String = "Z"
 
     Dim dalvirix_MeasurementStartTime As DateTime = DateTime.Now
     Dim dalvirix_iResolution As Integer = 16
@@ -411,18 +394,18 @@ Partial Public Class Form1
     ''' Each buffer starts with one element (index 0) instead of Nothing.
     ''' </summary>
     Dim VBO_Time_Time() As Single = New Single(0) {}
-    Dim VBO_Time_AccX() As Single = New Single(0) {}
-    Dim VBO_Time_AccY() As Single = New Single(0) {}
-    Dim VBO_Time_AccZ() As Single = New Single(0) {}
+    Protected Friend VBO_Time_AccX() As Single = New Single(0) {}
+    Protected Friend VBO_Time_AccY() As Single = New Single(0) {}
+    Protected Friend VBO_Time_AccZ() As Single = New Single(0) {}
 
     Dim VBO_FFT_Freq() As Single = New Single(0) {}
-    Dim VBO_FFT_AccX() As Single = New Single(0) {}
-    Dim VBO_FFT_AccY() As Single = New Single(0) {}
-    Dim VBO_FFT_AccZ() As Single = New Single(0) {}
+    Protected Friend VBO_FFT_AccX() As Single = New Single(0) {}
+    Protected Friend VBO_FFT_AccY() As Single = New Single(0) {}
+    Protected Friend VBO_FFT_AccZ() As Single = New Single(0) {}
 
     '_____________________________________________________________
 
-    Dim ter_WindowMargin As Integer = 12
+    Protected Friend ter_WindowMargin As Integer = 12
     Dim ter_dDPISetting As Double = 0.0
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown

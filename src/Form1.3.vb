@@ -99,10 +99,10 @@ Partial Public Class Form1
         Me.VPTime.Maximum_YValue = 16
 
         'Skalierungswerte vorbelegen:
-        Me.VPTime.Minimum_XValue() = 0
-        Me.VPTime.Maximum_XValue() = 1
-        Me.VPTime.Scale_XMin() = Me.VPTime.Minimum_XValue()
-        Me.VPTime.Scale_XMax() = Me.VPTime.Maximum_XValue()
+        Me.VPTime.Minimum_XValue = 0
+        Me.VPTime.Maximum_XValue = 1
+        Me.VPTime.Scale_XMin = Me.VPTime.Minimum_XValue
+        Me.VPTime.Scale_XMax = Me.VPTime.Maximum_XValue
 
         Me.VPTime.AdjustToFontSize()
 

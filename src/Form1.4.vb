@@ -2,7 +2,6 @@ Partial Public Class Form1
     Inherits Form
 
 #Region "Visible Area Preparing_Time"
-    Protected Friend Const ter_iMaximumIconSize As Int32 = 128
 
     Public Sub dalvirix_DownSample_Time()
         ' With 1024 or fewer samples no level is rebuilt. Every level list must already exist

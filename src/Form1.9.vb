@@ -18,13 +18,6 @@ Imports Extreme.Mathematics
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Win32 call used in dalvirix_StartMeasurement to keep the display on while measuring.
-    ''' </summary>
-    Private Declare Auto Function SetThreadExecutionState Lib "kernel32.dll" (
-        ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
-
-    Private unicode As System.Text.Encoding
 
 
     ''' <summary>

@@ -98,7 +98,6 @@ Partial Public Class Form1
     Protected Friend dalvirix_bTempUseY As Boolean
     Protected Friend dalvirix_bTempUseZ As Boolean
 
-    Private unicode As System.Text.Encoding
 
 
 
