@@ -322,6 +322,21 @@ Partial Public Class Form1
 
         iByteCount = dalvirix_SerialPort.BytesToRead
 
+        ' A tick counts as without data when no byte arrived since the last tick.
+        If iByteCount = 0 Then
+            dalvirix_iNumberOfTicksWithoutData += 1
+            If dalvirix_iNumberOfTicksWithoutData >= dalvirix_iMaxNumberOfTicksWithoutData Then
+                'The sensor does not respond
+                dalvirix_bMeasurementIsRunning = False
+                dalvirix_StopMeasurement(True)
+                MsgBox("The sensor does not respond. The measurement will be stopped!", vbExclamation, midaRo)
+                Exit Sub
+            End If
+        Else
+            dalvirix_iLastBinaryDataCount = dalvirix_lBinaryData.Count
+            dalvirix_iNumberOfTicksWithoutData = 0
+        End If
+
         If iByteCount > 0 Then
 
             ReDim bytes(iByteCount - 1)
@@ -332,22 +347,6 @@ Partial Public Class Form1
             Next
 
             If dalvirix_lBinaryData.Count < dalvirix_iBytesPerVibrationData Then Exit Sub
-
-            ' A tick counts as without data when the buffer length equals the length stored at the
-            ' last tick that grew it.
-            If dalvirix_lBinaryData.Count = dalvirix_iLastBinaryDataCount Then
-                dalvirix_iNumberOfTicksWithoutData += 1
-                If dalvirix_iNumberOfTicksWithoutData >= dalvirix_iMaxNumberOfTicksWithoutData Then
-                    'The sensor does not respond
-                    dalvirix_bMeasurementIsRunning = False
-                    dalvirix_StopMeasurement(True)
-                    MsgBox("The sensor does not respond. The measurement will be stopped!", vbExclamation, midaRo)
-                    Exit Sub
-                End If
-            Else
-                dalvirix_iLastBinaryDataCount = dalvirix_lBinaryData.Count
-                dalvirix_iNumberOfTicksWithoutData = 0
-            End If
 
             dalvirix_SaveTempFile()
 
@@ -479,8 +478,9 @@ Partial Public Class Form1
             Loop
 
             'Datenpuffer aufräumen
+            ' The last valid frame stays at index 0, so the next scan starts right after it.
             If dalvirix_lBinaryData.Count > dalvirix_iBytesPerVibrationData Then
-                i = dalvirix_iLastValidMeasurement + dalvirix_iBytesPerVibrationData
+                i = dalvirix_iLastValidMeasurement
                 Dim l As New List(Of Byte)
                 Do Until i > dalvirix_lBinaryData.Count - 1
                     l.Add(dalvirix_lBinaryData(i))

@@ -618,7 +618,10 @@ Partial Public Class Form1
         ' With an empty name, the bitmap is neither saved nor disposed and can still be saved
         ' later.
         If sName = "" Then Exit Sub
-        dalvirix_ScreenshotBitmap.Save(sName, ImageFormat.Png)
+        ' The file is opened as every other file of the program is, so the path is read alike.
+        Using stream As FileStream = File.Create(sName)
+            dalvirix_ScreenshotBitmap.Save(stream, ImageFormat.Png)
+        End Using
         ' After saving, the bitmap is disposed, so dalvirix_MakeScreenshot must run again
         ' before the next save.
         dalvirix_ScreenshotBitmap.Dispose()

@@ -187,9 +187,6 @@ Partial Public Class Form1
             dalvirix_SerialPort.BaudRate = dalvirix_Baudrate
 
             dalvirix_SerialPort.PortName = sComPort
-            ' DataReceived is raised only once 1024 bytes are buffered, so the short probe reply
-            ' is read by polling instead.
-            dalvirix_SerialPort.ReceivedBytesThreshold = 1024
             dalvirix_SerialPort.Open()
 
             If dalvirix_SerialPort.IsOpen = True Then
@@ -685,6 +682,9 @@ Partial Public Class Form1
         dalvirix_TempWriter.Write(dalvirix_bUseChannelX)
         dalvirix_TempWriter.Write(dalvirix_bUseChannelY)
         dalvirix_TempWriter.Write(dalvirix_bUseChannelZ)
+        dalvirix_bTempUseX = dalvirix_bUseChannelX
+        dalvirix_bTempUseY = dalvirix_bUseChannelY
+        dalvirix_bTempUseZ = dalvirix_bUseChannelZ
         dalvirix_TempWriter.Write(dalvirix_iResolution)
 
         dalvirix_TempWriter.Write(dalvirix_MeasurementStartTime.Year)
@@ -709,7 +709,6 @@ Partial Public Class Form1
                 dalvirix_SerialPort.BaudRate = dalvirix_Baudrate
 
                 dalvirix_SerialPort.PortName = dalvirix_sComPort
-                dalvirix_SerialPort.ReceivedBytesThreshold = 1024
                 dalvirix_SerialPort.Open()
 
                 If dalvirix_SerialPort.IsOpen = True Then

@@ -23,19 +23,31 @@ Public Module Ui
     End Sub
 
     Public Sub Run(action As Action)
-        Form.Invoke(action)
+        Run(Function()
+                action()
+                Return True
+            End Function)
     End Sub
 
+    ''' <summary>
+    ''' A box that nobody answers fails the test instead of holding it up.
+    ''' </summary>
     Public Function Run(Of T)(action As Func(Of T)) As T
-        Return CType(Form.Invoke(action), T)
+        Dim result As IAsyncResult = Form.BeginInvoke(action)
+        If Not result.AsyncWaitHandle.WaitOne(60000) Then Throw New TimeoutException("The window did not answer.")
+        Return CType(Form.EndInvoke(result), T)
     End Function
 
     ''' <summary>
-    ''' Reads one of Form1's own fields.
+    ''' Reads or sets one of Form1's own fields.
     ''' </summary>
     Public Function Field(Of T)(name As String) As T
         Return CType(GetType(midaRo.Form1).GetField(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(Form), T)
     End Function
+
+    Public Sub SetField(name As String, value As Object)
+        GetType(midaRo.Form1).GetField(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).SetValue(Form, value)
+    End Sub
 
     ''' <summary>
     ''' Starts an action that shows a message box, answers the box and returns its text.
@@ -55,8 +67,26 @@ Public Module Ui
     End Function
 
     ''' <summary>
-    ''' Writes a measurement as the program's files hold it: a sine of the given frequency on each
-    ''' channel present, sampled at 1000 Hz.
+    ''' Starts the sensor stand-in on a pty linked as the port in the working folder.
+    ''' </summary>
+    Public Function StartSensor(port As String, arguments As String) As Process
+        File.Delete(port)
+        Dim sensor As Process = Process.Start(New ProcessStartInfo("mono", "Sensor.exe " & port & " " & arguments) With {.UseShellExecute = False})
+        Do Until File.Exists(port)
+            Thread.Sleep(50)
+        Loop
+        Return sensor
+    End Function
+
+    Public Sub StopSensor(sensor As Process, port As String)
+        sensor.Kill()
+        sensor.WaitForExit()
+        File.Delete(port)
+    End Sub
+
+    ''' <summary>
+    ''' Writes a measurement as the program's files hold it: a sine of the given frequency on X (1 g)
+    ''' and Y (0.5 g), zero on Z, sampled at 1000 Hz.
     ''' </summary>
     Public Sub WriteMeasurement(path As String, frequency As Double, samples As Integer, Optional headerEncoding As Text.Encoding = Nothing, Optional channelZ As Boolean = True)
         Using writer As New BinaryWriter(File.Create(path), If(headerEncoding, Text.Encoding.Unicode))
