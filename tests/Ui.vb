@@ -50,10 +50,10 @@ Public Module Ui
     End Sub
 
     ''' <summary>
-    ''' Starts an action that shows a message box, answers the box and returns its text.
+    ''' Runs an action that shows a message box, answers the box and returns its text.
     ''' </summary>
     Public Function Answer(action As Action, result As DialogResult) As String
-        Form.BeginInvoke(action)
+        Dim pending As IAsyncResult = Form.BeginInvoke(action)
         Dim box As Windows.Forms.Form = Nothing
         Dim deadline As Date = Date.Now.AddSeconds(30)
         Do While box Is Nothing AndAlso Date.Now < deadline
@@ -63,6 +63,7 @@ Public Module Ui
         Assert.NotNull(box)
         Dim text As String = Run(Function() CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
         Run(Sub() box.DialogResult = result)
+        pending.AsyncWaitHandle.WaitOne(60000)
         Return text
     End Function
 
