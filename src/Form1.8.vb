@@ -293,7 +293,7 @@ Partial Public Class Form1
     Private Sub VPFreq_MouseLeave(sender As Object, e As System.EventArgs) Handles VPFreq.MouseLeave
         If dalvirix_bMeasurementIsRunning = True Then Exit Sub
         If dalvirix_bIsTouchscreen = True Then Exit Sub
-        VPTime_MouseUp(Nothing, Nothing)
+        VPFreq_MouseUp(Nothing, Nothing)
     End Sub
 
     ''' <summary>
