@@ -77,6 +77,18 @@ Public Class SensorTests
     End Sub
 
     <Fact>
+    Public Sub SettingsRefreshListsThePortAndCheckFindsTheSensor()
+        sensor = StartSensor(Port, "30 1")
+        Dim settings As FormSettings = SettingsTests.OpenSettings()
+        Run(Sub() settings.CB_Refresh.PerformClick())
+        Assert.Contains(Port, Run(Function() settings.ComboBox_COMPorts.Items.Cast(Of String).ToArray()))
+        Run(Sub() settings.ComboBox_COMPorts.SelectedItem = Port)
+        Assert.Contains("Successfully connected", Answer(Sub() settings.CB_Check.PerformClick(), DialogResult.OK))
+        Assert.Equal(Port, Form.dalvirix_sComPort)
+        SettingsTests.CloseSettings(settings, settings.CB_OK)
+    End Sub
+
+    <Fact>
     Public Sub ASilentSensorStopsTheMeasurement()
         sensor = StartSensor(Port, "30 1")
         Run(Sub() Form.dalvirix_Button_Start())
