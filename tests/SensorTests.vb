@@ -65,6 +65,20 @@ Public Class SensorTests
     End Sub
 
     <Fact>
+    Public Sub TheDurationLimitStopsTheMeasurement()
+        sensor = StartSensor(Port, "30 1")
+        Form.dalvirix_iMaxTime = 1
+        Try
+            Run(Sub() Form.dalvirix_Button_Start())
+            Thread.Sleep(2500)
+            Assert.False(Form.dalvirix_bMeasurementIsRunning)
+            Assert.InRange(Field(Of List(Of Double))("dalvirix_Data_Time_Full").Last(), 0.9, 1.0)
+        Finally
+            Form.dalvirix_iMaxTime = Integer.MaxValue
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AutosaveSavesTheMeasurementAndItsScreenshotInADatedFolder()
         sensor = StartSensor(Port, "30 1")
         Form.dalvirix_bAutoSave = True
@@ -103,7 +117,8 @@ Public Class SensorTests
     <Fact>
     Public Sub TheProbeFailsOnAWrongOrSilentPort()
         Run(Sub() Form.dalvirix_sComPort = "COM9")
-        Assert.False(Run(Function() Form.dalvirix_GetConnection_renlania_PL161000()))
+        Assert.Contains("failed", Answer(Sub() Form.dalvirix_Button_Start(), DialogResult.OK))
+        Assert.False(Form.dalvirix_bMeasurementIsRunning)
         sensor = StartSensor(Port, "30 1")
         Process.Start("kill", "-STOP " & sensor.Id).WaitForExit()
         Run(Sub() Form.dalvirix_sComPort = Port)
