@@ -80,11 +80,11 @@ Module Sensor
         tcgetattr(master, termios)
         cfmakeraw(termios)
         tcsetattr(master, 0, termios)
-        unlink(args(0))
-        symlink(Marshal.PtrToStringAnsi(ptsname(master)), args(0))
-
+        ' The link appears only once the sensor listens.
         Dim listener As New Thread(AddressOf Listen) With {.IsBackground = True}
         listener.Start()
+        unlink(args(0))
+        symlink(Marshal.PtrToStringAnsi(ptsname(master)), args(0))
         Do
             Stream()
             Thread.Sleep(2)
@@ -102,7 +102,7 @@ Module Sensor
                 SyncLock gate
                     streaming = False
                 End SyncLock
-                Thread.Sleep(20)
+                Thread.Sleep(5)
             End If
             For i As Integer = 0 To count - 1
                 Select Case ChrW(buffer(i))
