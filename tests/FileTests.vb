@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Reflection
 Imports midaRo
 
 ''' <summary>
@@ -23,10 +22,6 @@ Public Class FileTests
     Private Function SamplesY() As Single()
         Return Field(Of List(Of Single))("dalvirix_Data_AccY_Full").ToArray()
     End Function
-
-    Private Shared Sub Handle(name As String, ParamArray arguments As Object())
-        GetType(Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, arguments)
-    End Sub
 
     <Fact>
     Public Sub TheWholeMeasurementSavesAndOpensAgain()

@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Reflection
 Imports midaRo
 
 ''' <summary>
@@ -23,7 +22,7 @@ Public Class PlotTests
     ''' </summary>
     Private Shared Sub Mouse(handler As String, button As MouseButtons, x As Integer, y As Integer)
         Dim e As New MouseEventArgs(button, 1, x, y, 0)
-        Run(Sub() GetType(Form1).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, {Nothing, e}))
+        Run(Sub() Handle(handler, Nothing, e))
     End Sub
 
     Private Shared Sub Drag(plot As String, button As MouseButtons, x1 As Integer, y1 As Integer, x2 As Integer, y2 As Integer)
@@ -128,7 +127,7 @@ Public Class PlotTests
         ' A drag that leaves the plot ends there; hovering the cross afterwards still finds it.
         Mouse("VPFreq_MouseDown", MouseButtons.Left, x - 200, y)
         Mouse("VPFreq_MouseMove", MouseButtons.Left, x - 300, y)
-        Run(Sub() GetType(Form1).GetMethod("VPFreq_MouseLeave", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, {Nothing, EventArgs.Empty}))
+        Run(Sub() Handle("VPFreq_MouseLeave", Nothing, EventArgs.Empty))
         Mouse("VPFreq_MouseMove", MouseButtons.None, x, y)
         Assert.True(Form.VPFreq.dalvirix_bMouseOverCross1)
         ' The cross dragged onto the peak reads its frequency.
@@ -170,33 +169,28 @@ Public Class PlotTests
 
     <Fact>
     Public Sub F8SetsTheWindowSizeAndFullscreenCoversTheScreenAndLeavesIt()
-        Dim handle = Sub(name As String, control As Control, key As Keys) Run(Sub() GetType(Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, {control, New KeyEventArgs(key)}))
         Dim bounds As Rectangle = Run(Function() Form.Bounds)
         Try
-            WindowKeysAndFullscreen(handle)
+            Run(Sub() Handle("Form1_KeyDown", Form, New KeyEventArgs(Keys.F8)))
+            Assert.Equal(New Rectangle(160, 20, 1600, 900), Run(Function() Form.Bounds))
+            ' F10 belongs to the version that is not the user's.
+            Run(Sub() Handle("VPTime_KeyDown", Form.VPTime, New KeyEventArgs(Keys.F10)))
+            Assert.Equal(New Size(1600, 900), Run(Function() Form.Size))
+            Run(Sub()
+                    Form.dalvirix_bFullscreen = True
+                    Form.dalvirix_SetFullscreenMode()
+                End Sub)
+            Assert.Equal(Screen.PrimaryScreen.Bounds, Run(Function() Form.Bounds))
+            Assert.Equal(FormBorderStyle.None, Run(Function() Form.FormBorderStyle))
+            Run(Sub()
+                    Form.dalvirix_bFullscreen = False
+                    Form.dalvirix_SetFullscreenMode()
+                End Sub)
+            Assert.Equal(FormBorderStyle.Sizable, Run(Function() Form.FormBorderStyle))
         Finally
             ' The other tests copy the window from the screen.
             Run(Sub() Form.Bounds = bounds)
         End Try
-    End Sub
-
-    Private Sub WindowKeysAndFullscreen(handle As Action(Of String, Control, Keys))
-        handle("Form1_KeyDown", Form, Keys.F8)
-        Assert.Equal(New Rectangle(160, 20, 1600, 900), Run(Function() Form.Bounds))
-        ' F10 belongs to the version that is not the user's.
-        handle("VPTime_KeyDown", Form.VPTime, Keys.F10)
-        Assert.Equal(New Size(1600, 900), Run(Function() Form.Size))
-        Run(Sub()
-                Form.dalvirix_bFullscreen = True
-                Form.dalvirix_SetFullscreenMode()
-            End Sub)
-        Assert.Equal(Screen.PrimaryScreen.Bounds, Run(Function() Form.Bounds))
-        Assert.Equal(FormBorderStyle.None, Run(Function() Form.FormBorderStyle))
-        Run(Sub()
-                Form.dalvirix_bFullscreen = False
-                Form.dalvirix_SetFullscreenMode()
-            End Sub)
-        Assert.Equal(FormBorderStyle.Sizable, Run(Function() Form.FormBorderStyle))
     End Sub
 
 End Class

@@ -50,6 +50,13 @@ Public Module Ui
     End Sub
 
     ''' <summary>
+    ''' Calls the handler that Form1 joins to an event, on the calling thread.
+    ''' </summary>
+    Public Sub Handle(name As String, ParamArray arguments As Object())
+        GetType(midaRo.Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, arguments)
+    End Sub
+
+    ''' <summary>
     ''' Runs an action that shows a message box, answers the box and returns its text.
     ''' </summary>
     Public Function Answer(action As Action, result As DialogResult) As String
