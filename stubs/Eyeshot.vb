@@ -9,13 +9,11 @@ Imports System.Windows.Forms
 Namespace devDept.Graphics
 
     Public Enum projectionType
-        Perspective
         Orthographic
     End Enum
 
     Public Enum backgroundStyleType
         Plain
-        LinearGradient
     End Enum
 
 End Namespace
@@ -23,7 +21,6 @@ End Namespace
 Namespace devDept.Eyeshot
 
     Public Enum viewType
-        Top
         Trimetric
     End Enum
 
