@@ -22,7 +22,8 @@ Public Class SettingsTests
 
     Public Shared Sub CloseSettings(settings As FormSettings, button As Button)
         Run(Sub() button.PerformClick())
-        Do While Run(Function() settings.Visible)
+        ' Mono hides the dialog before its modal loop ends; a click in that gap opens nothing.
+        Do While Run(Function() settings.Visible OrElse settings.Modal)
             Thread.Sleep(50)
         Loop
     End Sub

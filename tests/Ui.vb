@@ -20,6 +20,11 @@ Public Module Ui
         uiThread.IsBackground = True
         uiThread.Start()
         shown.WaitOne()
+        ' The window's thread ends before the runner does: Mono's shutdown can hang on a thread that paints.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
+                                                            Form.BeginInvoke(New Action(AddressOf Form.Dispose))
+                                                            uiThread.Join(10000)
+                                                        End Sub
     End Sub
 
     Public Sub Run(action As Action)
