@@ -732,7 +732,8 @@ Partial Public Class Form1
         Dim g As Graphics = e.Graphics
         Dim p As New Pen(Color.Black, 1)
 
-        g.DrawLine(p, New Point(r.X + SplitterWidth \ 2, 0), New Point(r.X + SplitterWidth \ 2, r.Height + SplitterWidth \ 2))
+        g.DrawLine(p, New Point(SplitContainer1.SplitterDistance + SplitterWidth \ 2, 0), New Point(SplitContainer1.SplitterDistance + SplitterWidth \ 2, SplitContainer1.Height + SplitterWidth \ 2))
+        p.Dispose()
 
     End Sub
 

@@ -92,9 +92,10 @@ Partial Public Class Form1
         Dim rc As Rectangle = e.ClipRectangle
         Dim g As Graphics = e.Graphics
         Dim myPen As New Pen(Color.Black, 1)
-        ' The line is placed relative to the clip rectangle, so its height follows the repainted
-        ' region; a SplitterWidth of 5 puts it 2 pixels below rc.Y.
-        g.DrawLine(myPen, New Point(0, (rc.Y) + (Me.SplitterWidth \ 2)), New Point(rc.Width, (rc.Y) + (Me.SplitterWidth \ 2)))
+        ' The line is placed in the middle of the splitter, whatever region is repainted; a
+        ' SplitterWidth of 5 puts it 2 pixels below the splitter's top.
+        g.DrawLine(myPen, New Point(0, (SplitContainer2.SplitterDistance) + (Me.SplitterWidth \ 2)), New Point(SplitContainer2.Width, (SplitContainer2.SplitterDistance) + (Me.SplitterWidth \ 2)))
+        myPen.Dispose()
     End Sub
 
     Private Sub vib_SetMenuCheckState()
@@ -256,7 +257,7 @@ Partial Public Class Form1
 
     Private Sub TSM_Open_Click(sender As Object, e As EventArgs) Handles TSM_Open.Click
         ' The save check runs before the dialog opens, so it also runs when the user then cancels.
-        Call dalvirix_Check_SaveFile()
+        If dalvirix_Check_SaveFile() = DialogResult.Cancel Then Exit Sub
         Dim myOpenFileDialog As OpenFileDialog
         Dim myOpenFileResult As DialogResult
         Dim sError As String = ""

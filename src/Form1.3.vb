@@ -191,8 +191,8 @@ Partial Public Class Form1
 
             If (g.DpiX <> ter_dDPISetting) Then
                 ter_dDPISetting = g.DpiX
+                ter_Position_FormSettings.IsValid = False
             End If
-            ter_Position_FormSettings.IsValid = False
 
         End Using
         ' Only the top-left corner is tested, against the bounds of the primary screen.
@@ -396,6 +396,11 @@ Partial Public Class Form1
         dalvirix_SumFFT_AccX.Clear()
         dalvirix_SumFFT_AccY.Clear()
         dalvirix_SumFFT_AccZ.Clear()
+
+        dalvirix_PreviewFFT_Frequencies.Clear()
+        dalvirix_PreviewFFT_AccX.Clear()
+        dalvirix_PreviewFFT_AccY.Clear()
+        dalvirix_PreviewFFT_AccZ.Clear()
 
         For i As Integer = 0 To dalvirix_iFFTPreviewLength - 1
 

@@ -30,6 +30,7 @@ Partial Public Class Form1
         If iStart < 0 Then iStart = 0
         If iEnd > arrTime.Count - 1 Then iEnd = arrTime.Count - 1
         Dim iNumberOfPoints As Integer = iEnd - iStart + 1
+        If iNumberOfPoints < 0 Then iNumberOfPoints = 0
         ' Fewer than two samples cannot form a line, so the buffers stay at the single element set
         ' above.
         If iNumberOfPoints < 2 Then Exit Sub
@@ -233,6 +234,7 @@ Partial Public Class Form1
         End If
         If bSuccess = False Then dalvirix_bMeasurementSuccessful = False
         Dim iNumberOfPoints As Integer = iEnd - iStart + 1
+        If iNumberOfPoints < 0 Then iNumberOfPoints = 0
 
         ' Interleaved x,y pairs, laid out as in Create_VBO_Time.
         ReDim VBO_FFT_Freq(iNumberOfPoints * 2 - 1)

@@ -437,9 +437,9 @@ Partial Public Class Form1
         Dim sMessage As String
 
         'Check for maximum available time (causes too much memory demand)
-        If dalvirix_Data_Time_Full.Last > dalvirix_dThresholdCompleteFFT Then
+        If dalvirix_Data_Time_Full.Last > dalvirix_dThresholdCompleteFFT AndAlso Pow(2, CInt(Log(dalvirix_Data_Time_Full.Count, 2)) + 1) > dalvirix_iQuickFFT_NumberOfLines Then
             ' The last time stamp is compared with dalvirix_dThresholdCompleteFFT. Longer records
-            ' switch to the segmented transform.
+            ' switch to the segmented transform, unless they fit within one of its segments.
             sMessage = "The full FFT can only be used for measurement durations of less than one hour." & vbCrLf & vbCrLf &
                 "The simplifed FFT will be used."
             MsgBox(sMessage, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, midaRo)

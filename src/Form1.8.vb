@@ -349,7 +349,7 @@ Partial Public Class Form1
             bCrossWasMoved = True
         End If
 
-        If e.X <= 2 * VPFreq.ScaleY_Width AndAlso e.Y >= VPFreq.Height - 2.5 * VPTime.ScaleX_Height Then
+        If e.X <= 2 * VPFreq.ScaleY_Width AndAlso e.Y >= VPFreq.Height - 2.5 * VPFreq.ScaleX_Height Then
             VPFreq.Scale_XMin = VPFreq.Minimum_XValue
             VPFreq.Scale_XMax = dalvirix_iFrequencyRange
             VPFreq.Scale_YMin = VPFreq.Minimum_YValue
@@ -521,15 +521,6 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        ' Am Ende jedes Zweifaches Öffnen/Schließen (ohne Messung) entsteht ein Event "FormClosing", aber ohne Timer_Measurement.
-        ' Deshalb wird der Timer_Measurement auch nur hier gestoppt und disabled, sonst bei der Initialisierung nach InitializeComponent()
-        Timer_Measurement.Stop()
-        Timer_Measurement.Enabled = False
-        Timer_Measurement.Dispose()
-
-        ' The temporary writer is closed before any saving starts.
-        If dalvirix_TempWriter IsNot Nothing Then dalvirix_TempWriter.Close() ' Dateihandle schließen
-
         ' Prüfen, ob die Datei gespeichert werden soll
         Dim answer As DialogResult
         Dim sFilename As String = ""
@@ -546,6 +537,15 @@ Partial Public Class Form1
                 End If
             End If
         End If
+
+        ' Am Ende jedes Zweifaches Öffnen/Schließen (ohne Messung) entsteht ein Event "FormClosing", aber ohne Timer_Measurement.
+        ' Deshalb wird der Timer_Measurement auch nur hier gestoppt und disabled, sonst bei der Initialisierung nach InitializeComponent()
+        Timer_Measurement.Stop()
+        Timer_Measurement.Enabled = False
+        Timer_Measurement.Dispose()
+
+        ' The timer and the temporary writer are released only after the save step has let the form close.
+        If dalvirix_TempWriter IsNot Nothing Then dalvirix_TempWriter.Close() ' Dateihandle schließen
 
         ' The serial port is closed only after the save step has let the form close.
         CloseSerialPort()
@@ -605,6 +605,7 @@ Partial Public Class Form1
         End If
 
         ' A zero or negative width or height makes the Bitmap constructor throw.
+        If dalvirix_ScreenshotBitmap IsNot Nothing Then dalvirix_ScreenshotBitmap.Dispose()
         dalvirix_ScreenshotBitmap = New Bitmap(ptScreen_Lower_Right.X - ptScreen_Upper_Left.X, ptScreen_Lower_Right.Y - ptScreen_Upper_Left.Y)
 
         Using g As Graphics = Graphics.FromImage(dalvirix_ScreenshotBitmap)

@@ -500,8 +500,8 @@ Partial Public Class Form1
 
             dalvirix_sAutoSaveDir = dalvirix_SaveDir & "\" & sPath & "\"
             ' This collapses the double backslash produced when dalvirix_SaveDir already ends with
-            ' "\".
-            dalvirix_sAutoSaveDir = Replace(dalvirix_sAutoSaveDir, "\\", "\")
+            ' "\". The first character is kept, so a network path keeps its leading "\\".
+            dalvirix_sAutoSaveDir = Microsoft.VisualBasic.Left(dalvirix_sAutoSaveDir, 1) & Replace(Mid(dalvirix_sAutoSaveDir, 2), "\\", "\")
 
             If Directory.Exists(dalvirix_sAutoSaveDir) = False Then
                 Directory.CreateDirectory(dalvirix_sAutoSaveDir)
@@ -512,7 +512,7 @@ Partial Public Class Form1
 
         If dalvirix_Sensor = eSensor.None Then
 
-            dalvirix_Check_SaveFile()
+            If dalvirix_Check_SaveFile() = DialogResult.Cancel Then Exit Sub
 
             bConnectionResult = dalvirix_GetConnection_renlania_PL161000()
 
@@ -550,7 +550,7 @@ Partial Public Class Form1
 
             If dalvirix_Sensor <> eSensor.None AndAlso dalvirix_bMeasurementIsRunning = False Then
 
-                dalvirix_Check_SaveFile()
+                If dalvirix_Check_SaveFile() = DialogResult.Cancel Then Exit Sub
 
                 dalvirix_StartMeasurement()
 
@@ -753,6 +753,7 @@ Partial Public Class Form1
 
             Catch
 
+                SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS)
                 dalvirix_Sensor = eSensor.None
 
                 Timer_Measurement.Stop()

@@ -172,9 +172,9 @@ Public Class ViewportLayout_FrequencyDomain
 
             If Scale_XMin_New <= Minimum_XValue Then
                 Scale_XMin_New = Minimum_XValue
-                ' Scale_XMax and Scale_XMin still hold the old values at this point, so this is
-                ' the unchanged span width.
-                Scale_XMax_New = Scale_XMax - Scale_XMin
+                ' Scale_XMax and Scale_XMin still hold the old values at this point, so the
+                ' unchanged span width is added to the limit.
+                Scale_XMax_New = Minimum_XValue + (Scale_XMax - Scale_XMin)
             End If
             If Scale_XMax_New >= Maximum_XValue Then
                 Scale_XMin_New = Maximum_XValue - (Scale_XMax - Scale_XMin)
@@ -389,6 +389,7 @@ Public Class ViewportLayout_FrequencyDomain
         ' are all skipped.
         If Form1.dalvirix_sTitleMessage <> "" = True Then
             DrawText(Me.Width \ 2, Me.Height \ 2, Form1.dalvirix_sTitleMessage, PrintFont2, Col20, ContentAlignment.MiddleCenter)
+            PrintFont2.Dispose()
             Exit Sub
         End If
 
@@ -396,6 +397,7 @@ Public Class ViewportLayout_FrequencyDomain
         If Form1.VBO_FFT_AccX.Count < 2 AndAlso Form1.VBO_FFT_AccY.Count < 2 AndAlso Form1.VBO_FFT_AccZ.Count < 2 Then
             DrawText(Me.Width \ 2, Me.Height \ 2, Form1.dalvirix_sMessage_NoData, PrintFont2, Col20, ContentAlignment.MiddleCenter)
         End If
+        PrintFont2.Dispose()
 
 
         'Draw FFT

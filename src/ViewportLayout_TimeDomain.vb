@@ -176,7 +176,7 @@ Public Class ViewportLayout_TimeDomain
 
             If dMinimum <= Me.Minimum_XValue Then
                 dMinimum = Me.Minimum_XValue
-                dMaximum = Scale_XMax - Scale_XMin
+                dMaximum = Me.Minimum_XValue + (Scale_XMax - Scale_XMin)
             End If
             If dMaximum >= Me.Maximum_XValue Then
                 dMinimum = Me.Maximum_XValue - (Scale_XMax - Scale_XMin)
@@ -424,6 +424,7 @@ Public Class ViewportLayout_TimeDomain
             If Form1.dalvirix_sTitleMessage <> "" Then GoTo LabelForwardFFT
             DrawText(Me.Width \ 2, Me.Height \ 2, Form1.dalvirix_sMessage_NoData, ViewportFont, ViewportColor, ContentAlignment.MiddleCenter)
         End If
+        ViewportFont.Dispose()
 
 LabelForwardFFT:
 

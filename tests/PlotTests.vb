@@ -139,6 +139,14 @@ Public Class PlotTests
         Assert.Equal(25, Form.VPFreq.dalvirix_dCross1_Freq, 0)
         Drag("VPFreq", MouseButtons.Right, 300, y, 500, y)
         Assert.True(Form.VPFreq.Scale_XMax - Form.VPFreq.Scale_XMin < 500)
+        ' Amplitudes that end before the zoomed view begins draw nothing.
+        Dim frequencies As List(Of Single) = Enumerable.Range(0, 500).Select(Function(f) CSng(f)).ToList()
+        Dim amplitudes As List(Of Single) = Enumerable.Repeat(0.5F, 100).ToList()
+        Run(Sub()
+                Form.VPFreq.Scale_XMin = 300
+                Form.dalvirix_Create_VBO_FFT(frequencies, amplitudes, amplitudes, amplitudes)
+            End Sub)
+        Assert.Empty(Form.VBO_FFT_AccX)
         Mouse("VPFreq_MouseDoubleClick", MouseButtons.Left, Form.VPFreq.Width \ 3, Form.VPFreq.Height - 5)
         Assert.Equal({0.0, 500.0}, {Form.VPFreq.Scale_XMin, Form.VPFreq.Scale_XMax})
     End Sub
@@ -160,11 +168,16 @@ Public Class PlotTests
         SetField("dalvirix_dThresholdCompleteFFT", 10.0)
         Try
             Assert.Contains("simplifed FFT will be used", Answer(Sub() Form.dalvirix_Do_FFT(), DialogResult.OK))
+            Assert.Equal(1000.0 / 16384, lines(1) - lines(0), 3)
+            Assert.Equal(37, PeakFrequency(), 1)
+            ' A record too short for the simplified FFT's segments keeps the full one.
+            SetField("dalvirix_dThresholdCompleteFFT", 0.05)
+            WriteMeasurement(path, 100, 200)
+            Run(Sub() Form.dalvirix_OpenFile(path))
+            Assert.InRange(PeakFrequency(), 98, 102)
         Finally
             SetField("dalvirix_dThresholdCompleteFFT", 216000.0)
         End Try
-        Assert.Equal(1000.0 / 16384, lines(1) - lines(0), 3)
-        Assert.Equal(37, PeakFrequency(), 1)
     End Sub
 
     <Fact>

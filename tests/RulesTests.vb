@@ -66,11 +66,11 @@ Public Class RulesTests
 
     <Fact>
     Public Sub PanningStopsAtTheLimitsAndZoomingBelowTheMinimumEndsTheGesture()
-        Dim plot As New ViewportLayout_TimeDomain With {.Width = 1128, .Height = 500, .Minimum_XValue = 0, .Maximum_XValue = 100, .Scale_XMin = 5, .Scale_XMax = 15}
+        Dim plot As New ViewportLayout_TimeDomain With {.Width = 1128, .Height = 500, .Minimum_XValue = 2, .Maximum_XValue = 100, .Scale_XMin = 5, .Scale_XMax = 15}
         plot.MT_iLastPrimary_X = 100
         plot.MT_iSecondary_X = 600
         plot.Move_Horizontal(False)
-        Assert.Equal({0.0, 10.0}, {plot.Scale_XMin, plot.Scale_XMax})
+        Assert.Equal({2.0, 12.0}, {plot.Scale_XMin, plot.Scale_XMax})
         plot.MT_iPrimary_ID = 1
         plot.MT_iPrimary_X = 500
         plot.MT_iSecondary_X = 100
@@ -78,8 +78,11 @@ Public Class RulesTests
         plot.MT_dLastHorizontalValue = 0.001
         plot.MT_dScalePoint_Horizontal = 5
         plot.Zoom_Horizontal(False)
-        Assert.Equal({0.0, 10.0}, {plot.Scale_XMin, plot.Scale_XMax})
+        Assert.Equal({2.0, 12.0}, {plot.Scale_XMin, plot.Scale_XMax})
         Assert.Equal(-1, plot.MT_iPrimary_ID)
+        Dim spectrumPan As New ViewportLayout_FrequencyDomain With {.Width = 1128, .Minimum_XValue = 2, .Maximum_XValue = 100, .Scale_XMin = 5, .Scale_XMax = 15, .MT_iLastPrimary_X = 100, .MT_iSecondary_X = 600}
+        spectrumPan.Move_Horizontal(False)
+        Assert.Equal({2.0, 12.0}, {spectrumPan.Scale_XMin, spectrumPan.Scale_XMax})
         ' A vertical zoom of the spectrum cut at a limit is widened again from that limit.
         Dim spectrum As New ViewportLayout_FrequencyDomain With {.Height = 540, .ScaleX_Height = 40, .MT_iPrimary_Y = 10, .MT_iSecondary_Y = 125, .MT_iLastVertical = -1, .MT_dLastVerticalValue = 0.2, .MT_dScalePoint_Vertical = 0.1}
         spectrum.Zoom_Vertical(False)

@@ -48,6 +48,10 @@ Public Class SensorTests
         Assert.All(Enumerable.Range(1, count - 2), Sub(i) Assert.InRange(x(i - 1) + x(i + 1) - recurrence * x(i), -0.005, 0.005))
         ' The temporary file holds the header and every record: the time and three Singles.
         Assert.Equal(58 + count * 20, New FileInfo(Field(Of String)("dalvirix_sTempFile")).Length)
+        ' Cancel at the save prompt keeps the measurement and starts none.
+        Assert.Contains("save the current measurement", Answer(Sub() Form.dalvirix_Button_Start(), DialogResult.Cancel))
+        Assert.False(Form.dalvirix_bMeasurementIsRunning)
+        Assert.Equal(count, Field(Of List(Of Double))("dalvirix_Data_Time_Full").Count)
     End Sub
 
     <Fact>
