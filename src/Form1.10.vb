@@ -728,7 +728,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub SplitContainer1_Paint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs) Handles SplitContainer1.Paint
-        Dim r As Rectangle = e.ClipRectangle
         Dim g As Graphics = e.Graphics
         Dim p As New Pen(Color.Black, 1)
 

@@ -89,7 +89,6 @@ Partial Public Class Form1
     End Structure
 
     Private Sub SplitContainer2_Paint(sender As Object, e As PaintEventArgs) Handles SplitContainer2.Paint
-        Dim rc As Rectangle = e.ClipRectangle
         Dim g As Graphics = e.Graphics
         Dim myPen As New Pen(Color.Black, 1)
         ' The line is placed in the middle of the splitter, whatever region is repainted; a

@@ -30,7 +30,6 @@ Partial Public Class Form1
         If iStart < 0 Then iStart = 0
         If iEnd > arrTime.Count - 1 Then iEnd = arrTime.Count - 1
         Dim iNumberOfPoints As Integer = iEnd - iStart + 1
-        If iNumberOfPoints < 0 Then iNumberOfPoints = 0
         ' Fewer than two samples cannot form a line, so the buffers stay at the single element set
         ' above.
         If iNumberOfPoints < 2 Then Exit Sub
