@@ -8,13 +8,7 @@ Imports System.Drawing.Text
 Imports System.Management
 
 Imports midaRo.Form1
-Imports midaRo.Form2
 Imports midaRo.Module1
-Imports midaRo.Module2
-Imports midaRo.Module3
-Imports midaRo.Module4
-Imports midaRo.Module5
-Imports midaRo.Module6
 
 Partial Public Class Form1
     Inherits Form
