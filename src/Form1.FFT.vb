@@ -25,10 +25,7 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub dalvirix_CreateVBO_Freq(ByVal bDontUseDownsampling As Boolean)
         Dim iDS_Factor As Integer = 1
-        Dim bUseDownsampling As Boolean
         Dim dLengthOfVisiblePartOfMeasurement As Double
-
-        bUseDownsampling = True
 
         Dim iDS_IndexFrom, iDS_IndexTo As Integer
 
@@ -200,7 +197,7 @@ Partial Public Class Form1
 
         ' Element k of each accumulator belongs to bin iIndexMiniumFrequency + k. Doubles are used
         ' for the summing, and values are converted to Single only when stored.
-        Dim ValueAfterFFT, X_Values, Y_Values, Z_Values As New List(Of Double)
+        Dim X_Values, Y_Values, Z_Values As New List(Of Double)
 
         ' Display progress in pecentage:
         dalvirix_sTitleMessage = "0% - FFT ..."

@@ -54,7 +54,6 @@ Partial Public Class Form1
         'Prüfen, ob Ordner existiert und Zugriff möglich ist:
         dalvirix_sTempDir = System.IO.Path.GetDirectoryName(System.Windows.Forms.Application.UserAppDataPath)
         dalvirix_sTempFile = dalvirix_sTempDir & "\midaRo_TempData.plfvib"
-        Dim sNotificationMessage As String = ""
         ' A missing temp folder only adds a message. dalvirix_sTempFile is still set to a path
         ' inside it.
         If Not System.IO.Directory.Exists(dalvirix_sTempDir) Then
@@ -494,9 +493,9 @@ Partial Public Class Form1
             For i As Integer = 0 To (dalvirix_Data_Time_Full.Count - 1)
 
                 dalvirix_Writer.Write(dalvirix_Data_Time_Full(i))
-                If bX Then dalvirix_Writer.Write(CType(dalvirix_Data_AccX_Full(i), Single))
-                If bY Then dalvirix_Writer.Write(CType(dalvirix_Data_AccY_Full(i), Single))
-                If bZ Then dalvirix_Writer.Write(CType(dalvirix_Data_AccZ_Full(i), Single))
+                If bX Then dalvirix_Writer.Write(dalvirix_Data_AccX_Full(i))
+                If bY Then dalvirix_Writer.Write(dalvirix_Data_AccY_Full(i))
+                If bZ Then dalvirix_Writer.Write(dalvirix_Data_AccZ_Full(i))
 
 
                 ' dalvirix_iNumberOfValuesBeforeRefreshGUI must not be zero, or Mod throws. The
@@ -563,9 +562,9 @@ Partial Public Class Form1
             dalvirix_TempWriter.Write(dalvirix_Data_Time_Full(i))
             ' Uses the temp-file channel flags, not the current channel selection, so every record
             ' in the temp file has the same width.
-            If dalvirix_bTempUseX Then dalvirix_TempWriter.Write(CType(dalvirix_Data_AccX_Full(i), Single))
-            If dalvirix_bTempUseY Then dalvirix_TempWriter.Write(CType(dalvirix_Data_AccY_Full(i), Single))
-            If dalvirix_bTempUseZ Then dalvirix_TempWriter.Write(CType(dalvirix_Data_AccZ_Full(i), Single))
+            If dalvirix_bTempUseX Then dalvirix_TempWriter.Write(dalvirix_Data_AccX_Full(i))
+            If dalvirix_bTempUseY Then dalvirix_TempWriter.Write(dalvirix_Data_AccY_Full(i))
+            If dalvirix_bTempUseZ Then dalvirix_TempWriter.Write(dalvirix_Data_AccZ_Full(i))
 
             ' Updated after every written sample, so if a write throws, the next call resumes
             ' after the last sample that was written.
@@ -579,8 +578,6 @@ Partial Public Class Form1
 
         Dim bX, bY, bZ As Boolean
         Dim sMessage As String = ""
-
-        Dim iCountPercent As Integer = 0
 
         If sFilename = "" Then
             sMessage = "Please specify a valid file name!"
@@ -601,7 +598,7 @@ Partial Public Class Form1
         End If
 
         Dim sEntry As String = ""
-        Dim iCountPercent2 As Integer = 0
+        Dim iCountPercent As Integer = 0
         ' False overwrites an existing file. Encoding.UTF8 writes a byte order mark at the start.
         Using dalvirix_StreamWriter As System.IO.StreamWriter = New System.IO.StreamWriter(sFilename, False, System.Text.Encoding.UTF8)
 
@@ -658,9 +655,9 @@ Partial Public Class Form1
 
                 If i Mod dalvirix_iNumberOfValuesBeforeRefreshGUI = 0 Then
 
-                    If (CInt(((i / iMax) * 100))) <> iCountPercent2 Then
+                    If (CInt(((i / iMax) * 100))) <> iCountPercent Then
 
-                        iCountPercent2 = (CInt(((i / iMax) * 100)))
+                        iCountPercent = (CInt(((i / iMax) * 100)))
                         dalvirix_sTitleMessage = CInt(((i / dalvirix_Data_Time_Full.Count) * 100)) & "% - Saving ..."
 
                         RefreshTitle(dalvirix_sTitleMessage)
@@ -687,8 +684,6 @@ Partial Public Class Form1
         If dalvirix_FFT_Frequencies_Full.Count <= 1024 Then
             Exit Sub
         End If
-
-        Dim alStepBefore As Integer = 4
 
         ' Each level is built from the one before it, so these calls must keep this order.
         ' Changing a level also changes every level after it.

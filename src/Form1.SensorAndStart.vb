@@ -64,17 +64,11 @@ Partial Public Class Form1
         dalvirix_arrrenlania161000HardwareCalibration.Clear()
 
         Dim bSuccessful As Boolean
-        Dim bSensorFound As Boolean
-
-        Dim sData As String
 
         Dim arrTemp() As String
 
 
-        sData = ""
-
         bSuccessful = False
-        bSensorFound = False
 
         bSuccessful = dalvirix_CheckComPort(dalvirix_sComPort)
 

@@ -523,7 +523,6 @@ Partial Public Class Form1
 
         ' Prüfen, ob die Datei gespeichert werden soll
         Dim answer As DialogResult
-        Dim sFilename As String = ""
         If dalvirix_bFileIsSaved = False Then
             ' Autosave runs only when it is enabled and the folder exists. Otherwise the user
             ' is asked, and Cancel keeps the form open.

@@ -9,11 +9,7 @@ Partial Public Class Form1
         If dalvirix_Data_Time_Full.Count <= 1024 Then
             Exit Sub
         End If
-        Dim iCount As Integer
         Dim iStep As Integer = 4
-        iCount = dalvirix_Data_Time_Full.Count
-
-        iStep = 4
         dalvirix_Data_Time_1_4.Clear()
         dalvirix_Data_AccX_1_4.Clear()
         dalvirix_Data_AccY_1_4.Clear()
@@ -45,7 +41,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_Full, dalvirix_Data_AccZ_1_4)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_8.Clear()
         dalvirix_Data_AccX_1_8.Clear()
         dalvirix_Data_AccY_1_8.Clear()
@@ -71,7 +66,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_4, dalvirix_Data_AccZ_1_8)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_16.Clear()
         dalvirix_Data_AccX_1_16.Clear()
         dalvirix_Data_AccY_1_16.Clear()
@@ -94,7 +88,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_8, dalvirix_Data_AccZ_1_16)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_32.Clear()
         dalvirix_Data_AccX_1_32.Clear()
         dalvirix_Data_AccY_1_32.Clear()
@@ -117,7 +110,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_16, dalvirix_Data_AccZ_1_32)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_64.Clear()
         dalvirix_Data_AccX_1_64.Clear()
         dalvirix_Data_AccY_1_64.Clear()
@@ -140,7 +132,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_32, dalvirix_Data_AccZ_1_64)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_128.Clear()
         dalvirix_Data_AccX_1_128.Clear()
         dalvirix_Data_AccY_1_128.Clear()
@@ -163,7 +154,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_64, dalvirix_Data_AccZ_1_128)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_256.Clear()
         dalvirix_Data_AccX_1_256.Clear()
         dalvirix_Data_AccY_1_256.Clear()
@@ -186,7 +176,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_128, dalvirix_Data_AccZ_1_256)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_512.Clear()
         dalvirix_Data_AccX_1_512.Clear()
         dalvirix_Data_AccY_1_512.Clear()
@@ -209,7 +198,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_256, dalvirix_Data_AccZ_1_512)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_1024.Clear()
         dalvirix_Data_AccX_1_1024.Clear()
         dalvirix_Data_AccY_1_1024.Clear()
@@ -232,7 +220,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_512, dalvirix_Data_AccZ_1_1024)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_2048.Clear()
         dalvirix_Data_AccX_1_2048.Clear()
         dalvirix_Data_AccY_1_2048.Clear()
@@ -255,7 +242,6 @@ Partial Public Class Form1
             Create_DownsampleData_Step4(dalvirix_Data_AccZ_1_1024, dalvirix_Data_AccZ_1_2048)
         End If
 
-        iStep = 4
         dalvirix_Data_Time_1_4096.Clear()
         dalvirix_Data_AccX_1_4096.Clear()
         dalvirix_Data_AccY_1_4096.Clear()
@@ -347,7 +333,6 @@ Partial Public Class Form1
             iMid = (iLow + iHigh) \ 2
             While iIndex = -1
                 If arr(iMid) >= dTime Then
-                    iLow = iLow
                     iHigh = iMid
                     iMid = (iLow + iHigh) \ 2
                     If Math.Abs(iLow - iHigh) < 2 Then
@@ -355,7 +340,6 @@ Partial Public Class Form1
                     End If
                 Else
                     iLow = iMid
-                    iHigh = iHigh
                     iMid = (iLow + iHigh) \ 2
                     If Math.Abs(iLow - iHigh) < 2 Then
                         iIndex = iMid
@@ -394,7 +378,6 @@ Partial Public Class Form1
             iMid = (iLow + iHigh) \ 2
             While iIndex = -1
                 If arr(iMid) >= dTime Then
-                    iLow = iLow
                     iHigh = iMid
                     iMid = (iLow + iHigh) \ 2
                     If Math.Abs(iLow - iHigh) < 2 Then
@@ -402,7 +385,6 @@ Partial Public Class Form1
                     End If
                 Else
                     iLow = iMid
-                    iHigh = iHigh
                     iMid = (iLow + iHigh) \ 2
                     If Math.Abs(iLow - iHigh) < 2 Then
                         iIndex = iMid

@@ -6,9 +6,6 @@ Partial Public Class Form1
 
     Public Sub Create_VBO_Time(ByRef arrTime As List(Of Double),
                                ByRef arrAccX As List(Of Single), ByRef arrAccY As List(Of Single), ByRef arrAccZ As List(Of Single))
-        Dim dStartTime As Date
-        dStartTime = DateTime.Now
-
         ' Buffers are reset to a single element before the early exits. Empty input or fewer than
         ' two samples therefore leaves one zero element instead of the previous data.
         ReDim VBO_Time_Time(0)
@@ -24,7 +21,7 @@ Partial Public Class Form1
         Dim iStart As Integer = Get_Index_of_Time(arrTime, VPTime.Scale_XMin)
         Dim iEnd As Integer = Get_Index_of_Time(arrTime, VPTime.Scale_XMax)
         'extra points on both sides for better visibility if zoomed in at the border
-        Dim iExtraPoints As Integer = CInt((CInt(iEnd - iStart)) * VPTime.ScaleY_Width / (VPTime.Width - 2 * VPTime.ScaleY_Width)) + 4
+        Dim iExtraPoints As Integer = CInt((iEnd - iStart) * VPTime.ScaleY_Width / (VPTime.Width - 2 * VPTime.ScaleY_Width)) + 4
         iStart -= iExtraPoints
         iEnd += iExtraPoints
         If iStart < 0 Then iStart = 0
@@ -212,7 +209,7 @@ Partial Public Class Form1
         Dim iStart As Integer = Get_Index_of_Freq(arrFreq, VPFreq.Scale_XMin)
         Dim iEnd As Integer = Get_Index_of_Freq(arrFreq, VPFreq.Scale_XMax)
         'extra points on both sides for better visibility if zoomed in at the border
-        Dim iExtraPoints As Integer = CInt((CInt(iEnd - iStart)) * VPFreq.ScaleY_Width / (VPFreq.Width - 2 * VPFreq.ScaleY_Width)) + 4
+        Dim iExtraPoints As Integer = CInt((iEnd - iStart) * VPFreq.ScaleY_Width / (VPFreq.Width - 2 * VPFreq.ScaleY_Width)) + 4
         iStart -= iExtraPoints
         iEnd += iExtraPoints
         If iStart < 0 Then iStart = 0

@@ -191,7 +191,7 @@ Public Class ViewportLayout_FrequencyDomain
 
     Public Sub Zoom_Horizontal(bTouch As Boolean)
         Dim Scale_XMin_New, Scale_XMax_New As Double
-        Dim dDeltaF, dFactor, dNew_ScalePoint_Distance, dNew_ScalePoint_Distance_Half As Double
+        Dim dFactor, dNew_ScalePoint_Distance, dNew_ScalePoint_Distance_Half As Double
 
         ' Equal positions carry no zoom, so the current scale is kept untouched.
         If (MT_iPrimary_X - MT_iSecondary_X) = 0 Then Exit Sub
@@ -236,7 +236,6 @@ Public Class ViewportLayout_FrequencyDomain
         ' zero here.
         If dNew_ScalePoint_Distance < 0 Then dNew_ScalePoint_Distance = 0
 
-        dDeltaF = dNew_ScalePoint_Distance
         dNew_ScalePoint_Distance_Half = dNew_ScalePoint_Distance / 2
 
         ' The new span is centred on the anchor value MT_dScalePoint_Horizontal and not on the old
@@ -365,21 +364,16 @@ Public Class ViewportLayout_FrequencyDomain
     End Sub
 
     Protected Overrides Sub DrawOverlay(myParams As DrawSceneParams)
-        Dim Col1, Col2, Col3 As Color
-        Dim Col5, Col99 As Color
         Dim PrintFont2 As Font
         Dim dStep_Time, dStep_Value As Double
         Dim dStep_Legend_Spectrum, dStep_Ticks_Spectrum As Double
-        Dim dScale_XStart_Time, dStepStart_Time As Double
-        Dim dScale_YStart_Spectrum, dStepStart_Spectrum As Double
         Dim iScaleMult As Integer
         Dim sFormatDefaultX As String
         Dim iLegend_Repeats_X, iLegend_Start_X, iTicks_Repeats_X, iTicks_Start_X As Integer
         Dim iLegend_Repeats_Y, iLegend_Start_Y, iTicks_Repeats_Y, iTicks_Start_Y As Integer
         Dim i, j As Integer
-        Dim dX, dY, dX2, dY2, dReference As Double
+        Dim dX2, dY2, dReference As Double
         Dim iScalePoint_I As Integer
-        Dim fClr As Single
         Dim bSuccess As Boolean
         Dim sDrawingOrder As String = ""
 
@@ -550,10 +544,6 @@ Public Class ViewportLayout_FrequencyDomain
             gl.Enable(gl.GL_BLEND)
             gl.PolygonMode(gl.GL_FRONT_AND_BACK, gl.GL_FILL)
             gl.Begin(gl.GL_TRIANGLES)
-            Dim dFactor1 As Single
-
-            dFactor1 = (200 + (Me.Height - dalvirix_Cross1_Y) / Me.Height * 55) / 255
-
             gl.Color4d(1.0, 0.6, 0.0, 0.05)
             ' dalvirix_Cross holds six numbers per triangle. Offsets 0,1 and 4,5 are the outer
             ' corners and the crosshair point is the third vertex, while offsets 2,3 are not read.
