@@ -236,7 +236,7 @@ Partial Public Class Form1
     Dim dalvirix_bOpenTempFile As Boolean = True
     '_____________________________________________________________
 
-    Dim unicode = System.Text.Encoding.UTF7
+    Dim dalvirix_TempFileEncoding = System.Text.Encoding.UTF7
 
     Dim dalvirix_bFileIsSaved As Boolean = False
 

@@ -669,7 +669,7 @@ Partial Public Class Form1
         ' FileMode.Create truncates an earlier temporary file. The header is a length-prefixed
         ' string, three Booleans, the resolution, then six Integers for the start time. Any reader
         ' must use the same order.
-        dalvirix_TempWriter = New System.IO.BinaryWriter(File.Open(dalvirix_sTempFile, FileMode.Create), unicode)
+        dalvirix_TempWriter = New System.IO.BinaryWriter(File.Open(dalvirix_sTempFile, FileMode.Create), dalvirix_TempFileEncoding)
 
         dalvirix_TempWriter.Write("renlania GmbH plfvib V2015")
 
