@@ -366,9 +366,9 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Same search and same result rule as Get_Index_of_Time, over a Single list. Each element is
-    ''' widened to Double for the comparison with dTime.
+    ''' widened to Double for the comparison with dFreq.
     ''' </summary>
-    Public Function Get_Index_of_Freq(arr As List(Of Single), dTime As Double) As Integer
+    Public Function Get_Index_of_Freq(arr As List(Of Single), dFreq As Double) As Integer
         Dim iLoop, iLow, iMid As Integer
         Dim iIndex As Integer = -1
         iLoop = 0
@@ -377,7 +377,7 @@ Partial Public Class Form1
             Dim iHigh As Integer = arr.Count - 1
             iMid = (iLow + iHigh) \ 2
             While iIndex = -1
-                If arr(iMid) >= dTime Then
+                If arr(iMid) >= dFreq Then
                     iHigh = iMid
                     iMid = (iLow + iHigh) \ 2
                     If Math.Abs(iLow - iHigh) < 2 Then
