@@ -296,7 +296,7 @@ Partial Public Class Form1
         Me.Close()
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs)
+    Private Sub Button_FontLarger_Click(sender As Object, e As EventArgs)
 
 
         VPTime.Font = New Font(VPTime.Font.Name, VPTime.Font.Size + 1)
@@ -307,7 +307,7 @@ Partial Public Class Form1
         VPFreq.Invalidate()
 
     End Sub
-    Private Sub Button2_Click(sender As Object, e As EventArgs)
+    Private Sub Button_FontSmaller_Click(sender As Object, e As EventArgs)
 
 
         ' The Font constructor throws ArgumentException for sizes of zero or below, so repeated
