@@ -132,16 +132,16 @@ Public Class FormSettings
                 Form1.dalvirix_dLowPass_alpha = 1.0
             Case Form1.dalvirix_eLowPass.f_1Hz
                 Me.ComboBox_LowPassFilter.SelectedIndex = 1
-                Form1.dalvirix_dLowPass_alpha = 0.005
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_1Hz
             Case Form1.dalvirix_eLowPass.f_10Hz
                 Me.ComboBox_LowPassFilter.SelectedIndex = 2
-                Form1.dalvirix_dLowPass_alpha = 0.05
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_10Hz
             Case Form1.dalvirix_eLowPass.f_50Hz
                 Me.ComboBox_LowPassFilter.SelectedIndex = 3
-                Form1.dalvirix_dLowPass_alpha = 0.4
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_50Hz
             Case Form1.dalvirix_eLowPass.f_100Hz
                 Me.ComboBox_LowPassFilter.SelectedIndex = 4
-                Form1.dalvirix_dLowPass_alpha = 0.7
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_100Hz
         End Select
 
         bisLoading = False
@@ -226,16 +226,16 @@ Public Class FormSettings
                 Form1.dalvirix_dLowPass_alpha = 1.0
             Case 1
                 Form1.dalvirix_iLowPassFilter = Form1.dalvirix_eLowPass.f_1Hz
-                Form1.dalvirix_dLowPass_alpha = 0.005
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_1Hz
             Case 2
                 Form1.dalvirix_iLowPassFilter = Form1.dalvirix_eLowPass.f_10Hz
-                Form1.dalvirix_dLowPass_alpha = 0.05
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_10Hz
             Case 3
                 Form1.dalvirix_iLowPassFilter = Form1.dalvirix_eLowPass.f_50Hz
-                Form1.dalvirix_dLowPass_alpha = 0.4
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_50Hz
             Case 4
                 Form1.dalvirix_iLowPassFilter = Form1.dalvirix_eLowPass.f_100Hz
-                Form1.dalvirix_dLowPass_alpha = 0.7
+                Form1.dalvirix_dLowPass_alpha = Form1.dalvirix_cLowPass_alpha_100Hz
         End Select
     End Sub
 
