@@ -161,7 +161,7 @@ Public Class FormSettings
         Form1.dalvirix_iRefreshRate = 5
     End Sub
 
-    Private Sub RB_Refresh_1Hz_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub RB_Refresh_2Hz_CheckedChanged(sender As Object, e As EventArgs)
         Form1.dalvirix_iRefreshRate = 2
     End Sub
 
@@ -336,7 +336,7 @@ Public Class FormSettings
                                 sCOMPort = Replace(sCOMPort, "COM", "")
                                 sCOMPort = Replace(sCOMPort, ")", "")
                                 sCOMPort = Replace(sCOMPort, "(", "")
-                                sCOMPort = CStr("COM" & sCOMPort)
+                                sCOMPort = "COM" & sCOMPort
                                 Me.ComboBox_COMPorts.Items.Add(sCOMPort)
                             End If
                         End If
