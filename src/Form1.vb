@@ -38,18 +38,7 @@ Partial Public Class Form1
     Protected Friend Const ter_iMinimumIconSize_Form1 As Integer = 16
     Protected Friend Const ter_iMaximumIconSize As Integer = 128
 
-
-
-    '-- Variables for Calibration
-
     Private dalvirix_ScreenshotBitmap As System.Drawing.Bitmap
-
-#End Region
-
-#Region "Format"
-#End Region
-
-#Region "FFT"
 
 #End Region
 
@@ -85,24 +74,11 @@ Partial Public Class Form1
     Private dalvirix_PreviewFFT_ry As Extreme.Mathematics.LinearAlgebra.DenseVector
     Private dalvirix_PreviewFFT_rz As Extreme.Mathematics.LinearAlgebra.DenseVector
 
-
-
-    '--- Additional Time over 120s to skip a FFT
-
-
-    '--- Vibration Clicks on Button
-
-
     '- Memory
     Protected Friend dalvirix_bTempUseX As Boolean
     Protected Friend dalvirix_bTempUseY As Boolean
     Protected Friend dalvirix_bTempUseZ As Boolean
 
-
-
-
-#End Region
-#Region "Viewports"
 
 
 
